@@ -47,6 +47,13 @@ Public Class HTTPS
 
         Return ""
     End Function
+
+    Private Sub LogMessage(Message As String)
+        On Error Resume Next
+
+        File.AppendAllText(Path.Combine(Application.StartupPath, "NorsaRia.log"), Format(Now, "yyyy-MM-dd HH:mm:ss") & " " & Message & vbCrLf)
+    End Sub
+
     Public Function GetKeys(TestMode As Integer _
                             , CID As String, SignatureKey As String _
                             , ByRef MAINKEY As String, ByRef MAINKEY_CHECKVALUE As String _
