@@ -16,8 +16,16 @@ Public Class HTTPS
     Public Const InterfaceId As String = "2C8AC3E4-7651-45A3-B847-BDEF526D3878"
     Public Const EventsId As String = "B94CC020-0998-495E-A263-C3A29260B2ED"
 
+    Private ReadOnly GatewayURL As String
+
     Public Sub New()
         MyBase.New()
+
+        GatewayURL = Environment.GetEnvironmentVariable("GATEWAY_URL")
+
+        If String.IsNullOrEmpty(GatewayURL) Then
+            GatewayURL = "https://api.cardgateway.example/int/cw/"
+        End If
     End Sub
 
     Private Function GetDriveManufacturerSerialNumber(Optional DriveLetter As String = "C") As String
@@ -92,7 +100,7 @@ Public Class HTTPS
                 "&Signature=" & HttpUtility.UrlEncode(SignatureData)
 
             Dim PostURL As String
-            PostURL = "https://api.cardgateway.example/int/cw/cw_getmposkeys.aspx"
+            PostURL = GatewayURL & "cw_getmposkeys.aspx"
 
             Dim Request As WebRequest = WebRequest.Create(PostURL)
 
@@ -302,7 +310,7 @@ Public Class HTTPS
                   "&deviceSerialNo=" & HttpUtility.UrlEncode(DeviceSerialNo)
 
             Dim PostURL As String
-            PostURL = "https://api.cardgateway.example/int/cw/cw_request_mpos.aspx"
+            PostURL = GatewayURL & "cw_request_mpos.aspx"
 
             Dim Request As WebRequest = WebRequest.Create(PostURL)
 
@@ -392,7 +400,7 @@ Public Class HTTPS
 
                 LogMessage("Issuer script request started.")
 
-                Request = WebRequest.Create("https://api.cardgateway.example/int/cw/cw_getissuerscripts.aspx")
+                Request = WebRequest.Create(GatewayURL & "cw_getissuerscripts.aspx")
 
                 serverResponse = ""
 
@@ -573,7 +581,7 @@ Public Class HTTPS
                 buf = Encoding.UTF8.GetBytes(ParamList)
 
                 Dim Request As WebRequest
-                Request = WebRequest.Create("https://api.cardgateway.example/int/cw/cw_tcupload.aspx")
+                Request = WebRequest.Create(GatewayURL & "cw_tcupload.aspx")
 
                 Dim serverResponse As String
 
@@ -658,7 +666,7 @@ Public Class HTTPS
         ParamList = "AID=" & HttpUtility.UrlEncode(AID)
 
         Dim PostURL As String
-        PostURL = "https://api.cardgateway.example/int/cw/cw_getemvapplicationname.aspx"
+        PostURL = GatewayURL & "cw_getemvapplicationname.aspx"
 
         Dim Request As WebRequest = WebRequest.Create(PostURL)
         Request.Timeout = 120000
@@ -744,7 +752,7 @@ Public Class HTTPS
             "&Signature=" & HttpUtility.UrlEncode(SignatureData)
 
         Dim PostURL As String
-        PostURL = "https://api.cardgateway.example/int/cw/cw_gettxndetails.aspx"
+        PostURL = GatewayURL & "cw_gettxndetails.aspx"
 
         Dim Request As WebRequest = WebRequest.Create(PostURL)
         Request.Timeout = 120000
@@ -845,7 +853,7 @@ Public Class HTTPS
 
             Dim buf As Byte() = Encoding.UTF8.GetBytes(ParamList)
 
-            Dim Request As WebRequest = WebRequest.Create("https://api.cardgateway.example/int/cw/cw_voidtransaction.aspx")
+            Dim Request As WebRequest = WebRequest.Create(GatewayURL & "cw_voidtransaction.aspx")
 
             Dim serverResponse As String
 
@@ -922,7 +930,7 @@ Public Class HTTPS
 
             Dim buf As Byte() = Encoding.UTF8.GetBytes(ParamList)
 
-            Dim Request As WebRequest = WebRequest.Create("https://api.cardgateway.example/int/cw/cw_requestsettlement.aspx")
+            Dim Request As WebRequest = WebRequest.Create(GatewayURL & "cw_requestsettlement.aspx")
 
             Try
                 Request.Timeout = 120000
@@ -991,7 +999,7 @@ Public Class HTTPS
 
             Dim buf As Byte() = Encoding.UTF8.GetBytes(ParamList)
 
-            Dim Request As WebRequest = WebRequest.Create("https://api.cardgateway.example/int/cw/cw_gettxninfo.aspx")
+            Dim Request As WebRequest = WebRequest.Create(GatewayURL & "cw_gettxninfo.aspx")
 
             Dim serverResponse As String = ""
 
