@@ -995,7 +995,7 @@ Public Class HTTPS
 
             Dim ParamList As String
 
-            ParamList = "cid=" & HttpUtility.UrlEncode(CID) & "&InfoType=" & HttpUtility.UrlEncode(InfoType) & "&StartDate=" & HttpUtility.UrlEncode(StartDateTime) & "&EndDate=" & HttpUtility.UrlEncode(EndDateTime)
+            ParamList = "cid=" & HttpUtility.UrlEncode(CID) & "&InfoType=" & HttpUtility.UrlEncode(InfoType) & "&StartDate=" & HttpUtility.UrlEncode(StartDateTime) & "&EndDate=" & HttpUtility.UrlEncode(EndDateTime) & "&Signature=" & HttpUtility.UrlEncode(SignatureData)
 
             Dim buf As Byte() = Encoding.UTF8.GetBytes(ParamList)
 

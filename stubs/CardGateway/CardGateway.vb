@@ -158,6 +158,7 @@ Public Class Gateway
                 Return JsonAnswer("status", "0", "count", CStr(Batch.Count), "total", Format(Batch.Sum(Function(Sale) CDbl(Sale.Amount)), "0.00"))
 
             Case "cw_gettxninfo"
+                If Not Signed(Form("cid"), Form("Signature"), Form("InfoType"), Form("StartDate"), Form("EndDate")) Then Return Refused()
                 Dim StartDate, EndDate As Date
                 If Not Date.TryParseExact(Form("StartDate"), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, StartDate) OrElse
                    Not Date.TryParseExact(Form("EndDate"), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, EndDate) Then
