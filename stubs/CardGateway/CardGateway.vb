@@ -170,7 +170,7 @@ Public Class Gateway
                     Case "VOID" : Wanted = "Voided"
                     Case Else : Return JsonAnswer("status", "1", "message", "InfoType must be SALE or VOID.")
                 End Select
-                Dim Found = Orders.Values.Where(Function(Sale) Sale.CID = Form("cid") AndAlso Sale.Status = Wanted AndAlso Sale.Time >= StartDate AndAlso Sale.Time <= EndDate)
+                Dim Found = Orders.Values.Where(Function(Sale) Sale.Status = Wanted AndAlso Sale.Time >= StartDate AndAlso Sale.Time <= EndDate)
                 Return Json.Serialize(New Dictionary(Of String, Object) From {{"status", "0"}, {"transactions", Found.Select(Function(Sale) New Dictionary(Of String, String) From {
                     {"PORemID", Sale.PORemID}, {"CartID", Sale.CartID}, {"Amount", Sale.Amount}, {"Time", Format(Sale.Time, "yyyy-MM-dd HH:mm:ss")}, {"Status", Sale.Status}}).ToArray()}})
 
