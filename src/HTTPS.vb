@@ -85,10 +85,7 @@ Public Class HTTPS
             Dim data() As Byte
             data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-            Dim sbR As String
-            sbR = BitConverter.ToString(data).Replace("-", "")
-
-            SignatureData = LCase(sbR)
+            SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -257,10 +254,7 @@ Public Class HTTPS
             Dim data() As Byte
             data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-            Dim sbR As String
-            sbR = BitConverter.ToString(data).Replace("-", "")
-
-            SignatureData = LCase(sbR)
+            SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -563,10 +557,7 @@ Public Class HTTPS
             Dim data() As Byte
             data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-            Dim sbR As String
-            sbR = BitConverter.ToString(data).Replace("-", "")
-
-            SignatureData = LCase(sbR)
+            SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -738,10 +729,7 @@ Public Class HTTPS
         Dim data() As Byte
         data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-        Dim sbR As String
-        sbR = BitConverter.ToString(data).Replace("-", "")
-
-        SignatureData = LCase(sbR)
+        SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -840,10 +828,7 @@ Public Class HTTPS
             Dim data() As Byte
             data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-            Dim sbR As String
-            sbR = BitConverter.ToString(data).Replace("-", "")
-
-            SignatureData = LCase(sbR)
+            SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -915,10 +900,7 @@ Public Class HTTPS
             Dim data() As Byte
             data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-            Dim sbR As String
-            sbR = BitConverter.ToString(data).Replace("-", "")
-
-            SignatureData = LCase(sbR)
+            SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -986,10 +968,7 @@ Public Class HTTPS
             Dim data() As Byte
             data = Md5gen.ComputeHash(Encoding.UTF8.GetBytes(SignatureData))
 
-            Dim sbR As String
-            sbR = BitConverter.ToString(data).Replace("-", "")
-
-            SignatureData = LCase(sbR)
+            SignatureData = LCase(BitConverter.ToString(data).Replace("-", ""))
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
