@@ -33,20 +33,20 @@ Public Class HTTPS
 
         Dim objWMIService As New ManagementObjectSearcher("SELECT * FROM Win32_DiskDrive")
         Dim objItem As ManagementObject
-        Dim objAssys As ManagementObject
+        Dim objLogicalDisk As ManagementObject
         Dim objPartition As ManagementObject
 
         For Each objItem In objWMIService.Get
 
-            Dim objHDs = objItem.GetRelated("Win32_DiskPartition")
+            Dim objPartitions = objItem.GetRelated("Win32_DiskPartition")
 
-            For Each objPartition In objHDs
+            For Each objPartition In objPartitions
 
-                Dim objLDs = objPartition.GetRelated("Win32_LogicalDisk")
+                Dim objLogicalDisks = objPartition.GetRelated("Win32_LogicalDisk")
 
-                For Each objAssys In objLDs
+                For Each objLogicalDisk In objLogicalDisks
 
-                    If UCase(Left(objAssys("Name"), 1)) = UCase(DriveLetter) Then
+                    If UCase(Left(objLogicalDisk("Name"), 1)) = UCase(DriveLetter) Then
                         Return objItem.GetPropertyValue("SerialNumber").ToString
                     End If
                 Next
